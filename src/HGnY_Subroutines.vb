@@ -156,6 +156,7 @@ Module HGnY_Subroutines
         ' are never converted.
         If ls_cip_ds_hg = "N" Then
             IMPIN(ln_TF, ln_ip_IX1, ln_ip_IX2, ln_TD, ln_ip_RDBH, ln_ip_TDBH1, ln_ip_ISD, li_cn_NT, ln_ip_SI)
+            ln_ip_TDBH2 = ln_ip_TDBH2 * 2.54
         End If
 
         ' This reduces the end age to its remainder modulo 5, in the range 1 to 5, so stepping by
