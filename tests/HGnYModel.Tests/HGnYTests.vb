@@ -30,7 +30,7 @@ Public Class HGnYTests
 
    ' The rows of one plot; the years to breast height line is left out.
    Private Shared Function Rows(ByVal ls_out() As String, ByVal li_id As Integer) As Double()()
-      Rows = ls_out.Where(Function(l) l.Length > 12 AndAlso Cols(l)(0) = li_id).Select(Function(l) Cols(l)).ToArray()
+      Rows = ls_out.Where(Function(l) l.Length > 12).Select(Function(l) Cols(l)).Where(Function(r) r(0) = li_id).ToArray()
    End Function
 
    Private Shared Function Plot(ByVal li_id As Integer, ByVal ls_rest As String) As String
