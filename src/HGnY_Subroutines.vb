@@ -5,26 +5,26 @@ Module HGnY_Subroutines
     ''' </summary>
     Public Sub HGnY(ByVal ls_LineInput As String, Optional ByVal MFn As String = "2005-HW-SPP", Optional ByRef mTable As Object = "NIL", Optional ByRef mPLOT As Integer = 1, Optional ByRef mYTBH As Double = 0)
         Dim ln_ST(25, 25) As Double
-        Dim SP_val As Object = Split(ls_LineInput, vbTab)
-        Dim mPLOT_temp As Integer = Val(SP_val(0))
-        Dim ls_cip_ds_hg As String = SP_val(1)
-        Dim ls_cn_volumeFN As String = SP_val(2)
-        Dim ls_cn_TN As String = SP_val(3)
-        Dim li_cn_NT As Integer = Val(SP_val(4))
-        Dim ln_ip_SI As Double = Val(SP_val(5))
-        Dim ln_TF As Double = Val(SP_val(6))
-        Dim ln_ip_IX1 As Double = Val(SP_val(7))
-        Dim ln_ip_IX2 As Double = Val(SP_val(8))
-        Dim ln_ip_ITHE As Double = Val(SP_val(9))
-        Dim ln_ip_RDBH As Double = Val(SP_val(10))
-        Dim ln_ip_ITH1 As Double = Val(SP_val(11))
-        Dim ln_ip_ITH2 As Double = Val(SP_val(12))
-        Dim ln_ip_TDBH1 As Double = Val(SP_val(13))
-        Dim ln_ip_TDBH2 As Double = Val(SP_val(14))
-        Dim ln_IBA As Double = Val(SP_val(15))
-        Dim ln_ip_IBA2 As Double = Val(SP_val(16))
-        Dim ln_ip_ISD As Double = Val(SP_val(17))
-        Dim ln_ip_STOCK As Double = Val(SP_val(18))
+        Dim ls_Fields() As String = Split(ls_LineInput, vbTab)
+        Dim mPLOT_temp As Integer = Val(ls_Fields(0))
+        Dim ls_ip_METRIC As String = ls_Fields(1)
+        Dim ls_ip_volumeFN As String = ls_Fields(2)
+        Dim ls_ip_SPECIES As String = ls_Fields(3)
+        Dim li_ip_CLASS As Integer = Val(ls_Fields(4))
+        Dim ln_ip_SI As Double = Val(ls_Fields(5))
+        Dim ln_TF As Double = Val(ls_Fields(6))
+        Dim ln_ip_IX1 As Double = Val(ls_Fields(7))
+        Dim ln_ip_IX2 As Double = Val(ls_Fields(8))
+        Dim ln_ip_ITHE As Double = Val(ls_Fields(9))
+        Dim ln_ip_RDBH As Double = Val(ls_Fields(10))
+        Dim ln_ip_ITH1 As Double = Val(ls_Fields(11))
+        Dim ln_ip_ITH2 As Double = Val(ls_Fields(12))
+        Dim ln_ip_TDBH1 As Double = Val(ls_Fields(13))
+        Dim ln_ip_TDBH2 As Double = Val(ls_Fields(14))
+        Dim ln_IBA As Double = Val(ls_Fields(15))
+        Dim ln_ip_IBA2 As Double = Val(ls_Fields(16))
+        Dim ln_ip_ISD As Double = Val(ls_Fields(17))
+        Dim ln_ip_STOCK As Double = Val(ls_Fields(18))
 
         Dim ln_AH As Double
         Dim ln_DH As Double
@@ -44,7 +44,7 @@ Module HGnY_Subroutines
         Dim ln_IAVOL As Double
         Dim ln_T1 As Double
         Dim ln_ITH As Double
-        Dim ln_CYCNT As Double
+        Dim ln_dTD As Double
         Dim ln_SP As Double
         Dim ln_DITV As Double
         Dim ln_DIMV As Double
@@ -52,7 +52,7 @@ Module HGnY_Subroutines
         Dim ln_SFITV As Double
         Dim ln_SFIMV As Double
         Dim ln_SFIBV As Double
-        Dim ll_stack_ck As Integer
+        Dim ll_vol_saved As Integer
         Dim li_ICK As Integer
         Dim li_k As Integer
         Dim LN As Integer, J As Integer
@@ -85,12 +85,12 @@ Module HGnY_Subroutines
         ln_T1 = 0
         ln_DH = 0
         ln_ITH = 0
-        ln_CYCNT = 0
+        ln_dTD = 0
         ln_SP = 0
         ln_DITV = 0
         ln_DIMV = 0
         ln_DIBV = 0
-        ll_stack_ck = 0
+        ll_vol_saved = 0
         li_ICK = 0
         ' Stocking is read as a percent. For example, 80 becomes 0.8, which scales counts, basal
         ' areas and volumes.
@@ -100,44 +100,44 @@ Module HGnY_Subroutines
         ' unknown class number leaves the sub without setting mTable, mPLOT or mYTBH. An unlisted
         ' species keeps a site index of 0.
         If ln_ip_SI = 0 Then
-            If ls_cn_TN = "RO" Or ls_cn_TN = "WA" Or ls_cn_TN = "SM" Or ls_cn_TN = "YB" Or ls_cn_TN = "AB" Then
-                If li_cn_NT = 1 Then
+            If ls_ip_SPECIES = "RO" Or ls_ip_SPECIES = "WA" Or ls_ip_SPECIES = "SM" Or ls_ip_SPECIES = "YB" Or ls_ip_SPECIES = "AB" Then
+                If li_ip_CLASS = 1 Then
                     ln_ip_SI = 9.3
-                ElseIf li_cn_NT = 2 Then
+                ElseIf li_ip_CLASS = 2 Then
                     ln_ip_SI = 13.2
-                ElseIf li_cn_NT = 3 Then
+                ElseIf li_ip_CLASS = 3 Then
                     ln_ip_SI = 17.2
-                ElseIf li_cn_NT = 4 Then
+                ElseIf li_ip_CLASS = 4 Then
                     ln_ip_SI = 21.8
-                ElseIf li_cn_NT = 5 Then
+                ElseIf li_ip_CLASS = 5 Then
                     ln_ip_SI = 28.3
                 Else
                     Exit Sub
                 End If
-            ElseIf ls_cn_TN = "LA" Or ls_cn_TN = "TA" Then
-                If li_cn_NT = 1 Then
+            ElseIf ls_ip_SPECIES = "LA" Or ls_ip_SPECIES = "TA" Then
+                If li_ip_CLASS = 1 Then
                     ln_ip_SI = 8.6
-                ElseIf li_cn_NT = 2 Then
+                ElseIf li_ip_CLASS = 2 Then
                     ln_ip_SI = 11.6
-                ElseIf li_cn_NT = 3 Then
+                ElseIf li_ip_CLASS = 3 Then
                     ln_ip_SI = 14.6
-                ElseIf li_cn_NT = 4 Then
+                ElseIf li_ip_CLASS = 4 Then
                     ln_ip_SI = 17.5
-                ElseIf li_cn_NT = 5 Then
+                ElseIf li_ip_CLASS = 5 Then
                     ln_ip_SI = 20.5
-                ElseIf li_cn_NT = 6 Then
+                ElseIf li_ip_CLASS = 6 Then
                     ln_ip_SI = 23.8
                 Else
                     Exit Sub
                 End If
-            ElseIf ls_cn_TN = "RM" Or ls_cn_TN = "WB" Then
-                If li_cn_NT = 1 Then
+            ElseIf ls_ip_SPECIES = "RM" Or ls_ip_SPECIES = "WB" Then
+                If li_ip_CLASS = 1 Then
                     ln_ip_SI = 9.5
-                ElseIf li_cn_NT = 2 Then
+                ElseIf li_ip_CLASS = 2 Then
                     ln_ip_SI = 13.9
-                ElseIf li_cn_NT = 3 Then
+                ElseIf li_ip_CLASS = 3 Then
                     ln_ip_SI = 18.8
-                ElseIf li_cn_NT = 4 Then
+                ElseIf li_ip_CLASS = 4 Then
                     ln_ip_SI = 25.9
                 Else
                     Exit Sub
@@ -154,8 +154,8 @@ Module HGnY_Subroutines
         ' "N" means the inputs are imperial. They are converted to metric here, and the table is
         ' converted back at the end. The site index lookup above runs first, so its metric values
         ' are never converted.
-        If ls_cip_ds_hg = "N" Then
-            IMPIN(ln_TF, ln_ip_IX1, ln_ip_IX2, ln_TD, ln_ip_RDBH, ln_ip_TDBH1, ln_ip_ISD, li_cn_NT, ln_ip_SI)
+        If ls_ip_METRIC = "N" Then
+            IMPIN(ln_TF, ln_ip_IX1, ln_ip_IX2, ln_TD, ln_ip_RDBH, ln_ip_TDBH1, ln_ip_ISD, li_ip_CLASS, ln_ip_SI)
             ln_ip_TDBH2 = ln_ip_TDBH2 * 2.54
         End If
 
@@ -230,20 +230,20 @@ Module HGnY_Subroutines
                 li_ICK = 4
             Else
                 If li_ICK = 2 Or li_ICK = 4 Then
-                    ln_CYCNT = fdTD(ln_ip_SI, ln_TBA, ls_cn_TN, MFn)
-                    ln_TD = ln_CYCNT + ln_TD
-                    ln_TF = fTFt(ln_TF, ln_TD, ln_TBA, ls_cn_TN, MFn)
+                    ln_dTD = fdTD(ln_ip_SI, ln_TBA, ls_ip_SPECIES, MFn)
+                    ln_TD = ln_dTD + ln_TD
+                    ln_TF = fTFt(ln_TF, ln_TD, ln_TBA, ls_ip_SPECIES, MFn)
                     ln_TBA = fTBA(ln_TD, ln_TF, MFn)
                 Else
                     ln_TD = fTD(ln_AH, ln_ip_SI, MFn)
-                    ln_TF = fTF(ln_TD, ls_cn_TN, MFn)
+                    ln_TF = fTF(ln_TD, ls_ip_SPECIES, MFn)
                     ln_TBA = fTBA(ln_TD, ln_TF, MFn)
                 End If
             End If
             TOT2MERCH(ln_AH, ln_TD, ln_TF, ln_TBA, ln_MH, ln_MD, ln_MF, ln_MBA, ls_pre_pct_merch, li_ICK, MFn)
             MERCH2SAW(ln_MH, ln_MD, ln_MF, ln_MBA, ln_BH, ln_BD, ln_BF, ln_BBA, ls_pre_ct_sawlog, li_ICK, MFn, lr_bd_limit)
             'VOLUME........CALCULATES TREE, MERCH, SAWLOG VOLUMES
-            Volume(ln_TD, ln_AH, ln_TF, ln_TV, ln_MD, ln_MH, ln_MF, ln_MV, ln_BD, ln_BH, ln_BF, ln_BV, ls_cn_TN, ln_ip_STOCK, MFn)
+            Volume(ln_TD, ln_AH, ln_TF, ln_TV, ln_MD, ln_MH, ln_MF, ln_MV, ln_BD, ln_BH, ln_BF, ln_BV, ls_ip_SPECIES, ln_ip_STOCK, MFn)
             ' The row after a thinning repeats the previous row's age. If sawlog volume rose
             ' across the thinning, the previous row's sawlog values are restored, so a thinning
             ' never raises sawlog volume. Stored count and basal area carry the stocking factor,
@@ -258,11 +258,11 @@ Module HGnY_Subroutines
             ' The flag is set only by STRVOL, so removed volume is banked only for thinnings by
             ' basal area percent, never for spacing thinnings. It is the pre-thinning volume minus
             ' this row's post-thinning volume, and it feeds columns 20 to 25.
-            If ll_stack_ck <> 0 Then
+            If ll_vol_saved <> 0 Then
                 ln_DITV += ln_SFITV - ln_TV
                 ln_DIMV += ln_SFIMV - ln_MV
                 ln_DIBV += ln_SFIBV - ln_BV
-                ll_stack_ck = 0
+                ll_vol_saved = 0
             End If
             ' The loops above keep the age positive, so these per-age divisions never divide by
             ' zero.
@@ -307,13 +307,13 @@ Module HGnY_Subroutines
                         li_ICK = 1
                         ADJUST(ln_TD, ln_TBA, ln_TF, ln_AH, ln_IBA, ln_ip_ISD, ln_SP)
                         If (ln_IBA > 0) Then
-                            STRVOL(ll_stack_ck, ln_TV, ln_MV, ln_BV, ln_SFITV, ln_SFIMV, ln_SFIBV)
+                            STRVOL(ll_vol_saved, ln_TV, ln_MV, ln_BV, ln_SFITV, ln_SFIMV, ln_SFIBV)
                         End If
                     ElseIf (ln_ip_TDBH1 > 0 And ln_TD >= ln_ip_TDBH1) Then
                         li_ICK = 1
                         ADJUST(ln_TD, ln_TBA, ln_TF, ln_AH, ln_IBA, ln_ip_ISD, ln_SP)
                         If (ln_IBA > 0) Then
-                            STRVOL(ll_stack_ck, ln_TV, ln_MV, ln_BV, ln_SFITV, ln_SFIMV, ln_SFIBV)
+                            STRVOL(ll_vol_saved, ln_TV, ln_MV, ln_BV, ln_SFITV, ln_SFIMV, ln_SFIBV)
                         End If
                     End If
                 ElseIf (li_ICK = 2) Then
@@ -324,14 +324,14 @@ Module HGnY_Subroutines
                             ADJUST(ln_TD, ln_TBA, ln_TF, ln_AH, ln_IBA, ln_ip_ISD, ln_SP)
                             li_ICK = 3
                             If (ln_IBA > 0) Then
-                                STRVOL(ll_stack_ck, ln_TV, ln_MV, ln_BV, ln_SFITV, ln_SFIMV, ln_SFIBV)
+                                STRVOL(ll_vol_saved, ln_TV, ln_MV, ln_BV, ln_SFITV, ln_SFIMV, ln_SFIBV)
                             End If
                         ElseIf (ln_ip_TDBH2 > 0 And ln_TD >= ln_ip_TDBH2) Then
                             ln_IBA = ln_ip_IBA2
                             ADJUST(ln_TD, ln_TBA, ln_TF, ln_AH, ln_IBA, ln_ip_ISD, ln_SP)
                             li_ICK = 3
                             If (ln_IBA > 0) Then
-                                STRVOL(ll_stack_ck, ln_TV, ln_MV, ln_BV, ln_SFITV, ln_SFIMV, ln_SFIBV)
+                                STRVOL(ll_vol_saved, ln_TV, ln_MV, ln_BV, ln_SFITV, ln_SFIMV, ln_SFIBV)
                             End If
                         End If
                     End If
@@ -348,7 +348,7 @@ Module HGnY_Subroutines
 
         ' Rows with age 0 were never filled and are skipped. Sawlog volume columns use a different
         ' divisor from total and merchantable volume.
-        If ls_cip_ds_hg = "N" Then
+        If ls_ip_METRIC = "N" Then
             For LN = 1 To 25
                 If ln_ST(LN, 1) <> 0 Then
                     ln_ST(LN, 2) = ln_ST(LN, 2) / 2.54
